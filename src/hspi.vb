@@ -1,0 +1,284 @@
+Imports System.Timers
+Imports System.Threading
+
+
+''' <summary>
+''' this is the main class that interfaces with HS
+''' </summary>
+''' <remarks></remarks>
+<Serializable()> Public Class HSPI
+    Inherits MarshalByRefObject
+
+    Dim AlreadyDisplayedError As Boolean
+
+    Friend WithEvents Timer1 As System.Timers.Timer
+
+    Private Const CA_X10 As Short = 1
+    Private Const CA_IR As Short = 2
+    Private Const CA_IO As Short = 4
+    Private Const CA_THERM As Short = 16
+    Private Const CA_MUSIC As Short = 32
+    Private Const EV_TYPE_X10 As Short = 1
+    Private Const EV_TYPE_LOG As Short = 2
+    Private Const EV_TYPE_STATUS_CHANGE As Short = 4
+    Private Const EV_TYPE_AUDIO As Short = 8
+    Private Const EV_TYPE_X10_TRANSMIT As Short = 16
+    Private Const EV_TYPE_CONFIG_CHANGE As Short = 32
+    Private Const EV_TYPE_STRING_CHANGE As Short = 64
+
+    Private RAW_PAGE As Boolean
+    Private lPairs As Integer
+    Private tPair() As Pair
+    Public link As String
+    Public linktext As String
+    Public page_title As String
+    Private tval As Integer
+
+    ''' <summary>
+    ''' Each tick refreshes ps and then checks five values against their Saved copies. Devices are
+    ''' written only when a value has changed.
+    ''' </summary>
+    Private Sub Timer1_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles Timer1.Elapsed
+        Dim changes As Integer
+        Dim StringResult As String
+
+        ps.Update()
+
+        changes = ps.ACLineStatusValue
+        ' Saved values start at 0, so a first reading of 0 writes nothing and stamps no failure
+        ' time.
+        If changes <> SavedALS Then
+            hs.SetDeviceValueByName("tenHsPower AC Line Status", changes)
+            SavedALS = changes
+
+            ' The icon and label come from the same value: 0 gives battery/Offline, 1 gives
+            ' plug/Online, and anything else gives unknown.
+            StringResult = "<table><td><img alt=' ' src='/tenHsPower/"
+            Select Case changes
+                Case 0
+                    StringResult = StringResult & "battery.png"
+                Case 1
+                    StringResult = StringResult & "plug.png"
+                Case Else
+                    StringResult = StringResult & "unknown.png"
+            End Select
+            StringResult = StringResult & "' width='16' height='16'></td><td valign='middle' align='left'><font color='#000000'>"
+            Select Case changes
+                Case 0
+                    StringResult = StringResult & "Offline"
+                    ' The failure time is stamped only on a change to 0, and the restore time only
+                    ' on a change to 1. "G" is the general date and time in the current culture.
+                    hs.SetDeviceStringByName("tenHsPower Last Power Failure", Format(Now, "G"), False)
+                Case 1
+                    StringResult = StringResult & "Online"
+                    hs.SetDeviceStringByName("tenHsPower Last Power Restore", Format(Now, "G"), False)
+                Case Else
+                    StringResult = StringResult & "Unknown"
+            End Select
+            StringResult = StringResult & "</font></td></table>"
+            hs.SetDeviceStringByName("tenHsPower AC Line Status", StringResult, False)
+        End If
+
+        changes = ps.BatteryFlagValue
+        If changes <> SavedBF Then
+            hs.SetDeviceValueByName("tenHsPower Battery Flag", changes)
+            SavedBF = changes
+            hs.SetDeviceStringByName("tenHsPower Battery Flag", ps.BatteryFlagString, False)
+        End If
+
+        changes = ps.BatteryLifePercentValue
+        If changes <> SavedBLP Then
+            hs.SetDeviceValueByName("tenHsPower Battery Life Percent", changes)
+            SavedBLP = changes
+            hs.SetDeviceStringByName("tenHsPower Battery Life Percent", ps.BatteryLifePercentString, False)
+        End If
+
+        changes = ps.BatteryLifetimeValue
+        If changes <> SavedBL Then
+            hs.SetDeviceValueByName("tenHsPower Battery Lifetime", changes)
+            ' The Minutes devices get the value divided by 60. CInt rounds halves to even, so 5430
+            ' gives 90.5 and stores 90.
+            hs.SetDeviceValueByName("tenHsPower Battery Lifetime Minutes", CInt(changes / 60))
+            SavedBL = changes
+            hs.SetDeviceStringByName("tenHsPower Battery Lifetime", ps.BatteryLifetimeString, False)
+            hs.SetDeviceStringByName("tenHsPower Battery Lifetime Minutes", Format(changes / 60, "0"), False)
+        End If
+
+        changes = ps.BatteryFullLifetimeValue
+        If changes <> SavedBFL Then
+            hs.SetDeviceValueByName("tenHsPower Battery Full Lifetime", changes)
+            hs.SetDeviceValueByName("tenHsPower Battery Full Lifetime Minutes", CInt(changes / 60))
+            SavedBFL = changes
+            hs.SetDeviceStringByName("tenHsPower Battery Full Lifetime", ps.BatteryFullLifetimeString, False)
+            hs.SetDeviceStringByName("tenHsPower Battery Full Lifetime Minutes", Format(changes / 60, "0"), False)
+        End If
+
+    End Sub
+
+#Region "HSPI Interface Implementation"
+
+    Public Function Capabilities() As Integer
+        Return CA_IO
+
+    End Function
+
+    Public ReadOnly Property Name() As String
+        Get
+            Return "tenHsPower"
+        End Get
+    End Property
+
+    Public Sub RegisterCallback(ByRef frm As System.Object)
+
+        callback = CType(frm, Scheduler.clsHSPI)
+        ' frm is used late-bound here. If hs is Nothing, InterfaceVersion is left unset.
+        hs = frm.GetHSIface
+        If hs Is Nothing Then
+            MsgBox("Unable to access HS interface", MsgBoxStyle.Critical, "tenHsPower")
+
+        Else
+            hs.WriteLog("tenHsPower", "Register callback completed")
+            InterfaceVersion = hs.InterfaceVersion()
+        End If
+
+    End Sub
+
+    Public Function InterfaceStatus() As Short
+        Return 0
+    End Function
+
+    Public Function AccessLevel() As Short
+        Return 1
+    End Function
+
+    Public ReadOnly Property SupportsHS2() As Boolean
+        Get
+            Return True
+        End Get
+    End Property
+#End Region
+
+    Public Sub SetIOEx(ByVal dv As Object, ByVal housecode As String, ByVal devicecode As String, ByVal command As Short, ByVal brightness As Short, ByVal data1 As Short, ByVal data2 As Short, ByVal voice_command As String, ByVal host As String)
+        hs.WriteLog("tenHsPower", "SetIOEx for " & housecode & devicecode & ", Cmd=" & command.ToString & ", Brt=" & brightness.ToString & ", D1/D2=" & data1.ToString & "/" & data2.ToString & ", Vcmd=" & voice_command & ", Host=" & host)
+
+    End Sub
+
+#Region "IO"
+
+    ' this is where IO activity will be processed
+    '   it is one of the 3 required methods for an IO module
+
+    Public Function InitIO(ByRef port As Integer) As String
+
+        ' A repeat call returns right away, so a second timer is never created.
+        If gIOEnabled Then Return ""
+
+        AlreadyDisplayedError = False
+
+        ' Help-link failures are swallowed so hardware init still runs.
+        Try
+            hs.RegisterHelpLink("http://www.powermonitor-help.example/PowerPlugin", "tenHsPower Help", "tenHsPower", 0)
+        Catch ex As Exception
+        End Try
+
+        Dim StringResult As String = InitHW(port)
+        ' The timer starts only when InitHW returns an empty string. gIOEnabled is set either way,
+        ' so after an error a later InitIO returns "" without retrying.
+        If StringResult = "" Then
+            InitCommon()
+        End If
+        gIOEnabled = True
+        InitIO = StringResult
+
+    End Function
+
+    Private Sub InitCommon()
+
+        Timer1 = New System.Timers.Timer
+
+        ' gTimerInterval is in seconds. For example, 30 gives 30000 ms.
+        Timer1.Interval = gTimerInterval * 1000
+        Timer1.AutoReset = True
+
+
+        ' The Saved values are reset before the timer is enabled, so the first tick compares
+        ' against zero.
+        SavedALS = 0
+        SavedBF = 0
+        SavedBLP = 0
+        SavedBL = 0
+        SavedBFL = 0
+
+        ' With no SynchronizingObject, Elapsed runs on a thread-pool thread. Because of AutoReset,
+        ' a tick that runs longer than the interval can overlap the next one.
+        Timer1.Enabled = True
+
+    End Sub
+
+    Public Sub ShutdownIO()
+
+        ' If the timer was never created, the exception from the Nothing reference is swallowed.
+        Try
+            Timer1.Stop()
+            Timer1.Enabled = False
+            Timer1 = Nothing
+        Catch ex As Exception
+        End Try
+
+        Try ' to erase help links
+            hs.UnRegisterHelpLinks("tenHsPower")
+            ' The link is registered again right after, so one help link stays after shutdown.
+            hs.RegisterHelpLink("http://www.powermonitor-help.example/PowerPlugin", "tenHsPower Help", "tenHsPower", 0)
+        Catch ex As Exception
+        End Try
+
+        ' Cleared so that the next InitIO runs its setup again.
+        gIOEnabled = False
+    End Sub
+
+#End Region
+
+    Public ReadOnly Property SupportsConfigDevice2() As Boolean
+        Get
+            Return False
+        End Get
+    End Property
+
+    Public ReadOnly Property SupportsConditionUI() As Boolean
+        Get
+            Return False
+        End Get
+    End Property
+
+    Public ReadOnly Property SupportsConditionHTML() As Boolean
+        Get
+            Return False
+        End Get
+    End Property
+
+    Public ReadOnly Property SupportsTriggerUI() As Boolean
+        Get
+            Return False
+        End Get
+    End Property
+
+    Public ReadOnly Property SupportsActionUI() As Boolean
+        Get
+            Return False
+        End Get
+    End Property
+
+    Public ReadOnly Property SupportsExtendedButtons() As Boolean
+        Get
+            Return False
+        End Get
+    End Property
+
+End Class
+
+Public Class HSUser
+
+    Public UserName As String
+    Public Rights As UserRight
+
+End Class
