@@ -181,6 +181,8 @@ Imports System.Threading
         Catch ex As Exception
         End Try
 
+        hs.RegisterLink(New clsWebLink1 With {.link = Name, .linktext = Name, .page_title = Name})
+
         Dim StringResult As String = InitHW(port)
         ' The timer starts only when InitHW returns an empty string. gIOEnabled is set either way,
         ' so after an error a later InitIO returns "" without retrying.
