@@ -45,9 +45,9 @@ Public Class HSHost
         If Not File.Exists(fileName) Then Return defaultValue
         Dim current As String = ""
         For Each line As String In File.ReadAllLines(fileName)
-            Dim parts() As String = line.Split({"="c}, 2)
-            If line.Trim.StartsWith("[") Then
-                current = line.Trim.Trim("["c, "]"c)
+            Dim parts() As String = line.Trim.Split({"="c}, 2)
+            If parts(0).StartsWith("[") Then
+                current = parts(0).Trim("["c, "]"c)
             ElseIf current = section AndAlso parts.Length = 2 AndAlso parts(0).Trim = key Then
                 Return parts(1).Trim
             End If
