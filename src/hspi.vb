@@ -45,8 +45,8 @@ Imports System.Threading
         ps.Update()
 
         changes = ps.ACLineStatusValue
-        ' Saved values start at 0, so a first reading of 0 writes nothing and stamps no failure
-        ' time.
+        ' SavedALS starts at -1, so the first reading is always written, and a first reading of 0
+        ' stamps the failure time.
         If changes <> SavedALS Then
             hs.SetDeviceValueByName("tenHsPower AC Line Status", changes)
             SavedALS = changes
@@ -184,12 +184,12 @@ Imports System.Threading
         hs.RegisterLink(New clsWebLink1 With {.link = Name, .linktext = Name, .page_title = Name})
 
         Dim StringResult As String = InitHW(port)
-        ' The timer starts only when InitHW returns an empty string. gIOEnabled is set either way,
-        ' so after an error a later InitIO returns "" without retrying.
+        ' The timer starts only when InitHW returns an empty string, and only then is gIOEnabled
+        ' set, so after an error a later InitIO tries again.
         If StringResult = "" Then
             InitCommon()
+            gIOEnabled = True
         End If
-        gIOEnabled = True
         InitIO = StringResult
 
     End Function
@@ -203,10 +203,10 @@ Imports System.Threading
         Timer1.AutoReset = True
 
 
-        ' The Saved values are reset before the timer is enabled, so the first tick compares
-        ' against zero.
-        SavedALS = 0
-        SavedBF = 0
+        ' The Saved values are reset before the timer is enabled. The AC line status and the
+        ' battery flag start at -1, which they never read, so their first reading is always written.
+        SavedALS = -1
+        SavedBF = -1
         SavedBLP = 0
         SavedBL = 0
         SavedBFL = 0

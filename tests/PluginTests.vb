@@ -93,6 +93,9 @@ Public Class PluginTests
         WritePowerStatus("1 8 85 5430 7200")
         Thread.Sleep(1500)
         Assert.Empty(host.DeviceValues)
+
+        Assert.Equal("", plugin.InitIO(0))
+        Assert.Equal("85%", WaitForString("Battery Life Percent"))
     End Sub
 
     <Fact>
@@ -103,12 +106,15 @@ Public Class PluginTests
         plugin.ShutdownIO()
         ClearDevices()
 
-        WritePowerStatus("0 8 40 5430 7200")
+        WritePowerStatus("0 0 40 5430 7200")
         Thread.Sleep(1500)
         Assert.Empty(host.DeviceValues)
 
         Assert.Equal("", plugin.InitIO(0))
         Assert.Equal("40%", WaitForString("Battery Life Percent"))
+        Assert.Contains("Offline", host.DeviceStrings("tenHsPower AC Line Status"))
+        Assert.True(host.DeviceStrings.ContainsKey("tenHsPower Last Power Failure"))
+        Assert.Equal(0, host.DeviceValues("tenHsPower Battery Flag"))
     End Sub
 
     <Fact>
