@@ -39,22 +39,22 @@ Imports System.Threading
     ''' written only when a value has changed.
     ''' </summary>
     Private Sub Timer1_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles Timer1.Elapsed
-        Dim changes As Integer
+        Dim reading As Integer
         Dim StringResult As String
 
         ps.Update()
 
-        changes = ps.ACLineStatusValue
+        reading = ps.ACLineStatusValue
         ' SavedALS starts at -1, so the first reading is always written, and a first reading of 0
         ' stamps the failure time.
-        If changes <> SavedALS Then
-            hs.SetDeviceValueByName("tenHsPower AC Line Status", changes)
-            SavedALS = changes
+        If reading <> SavedALS Then
+            hs.SetDeviceValueByName("tenHsPower AC Line Status", reading)
+            SavedALS = reading
 
             ' The icon and label come from the same value: 0 gives battery/Offline, 1 gives
             ' plug/Online, and anything else gives unknown.
             StringResult = "<table><td><img alt=' ' src='/tenHsPower/"
-            Select Case changes
+            Select Case reading
                 Case 0
                     StringResult = StringResult & "battery.png"
                 Case 1
@@ -63,7 +63,7 @@ Imports System.Threading
                     StringResult = StringResult & "unknown.png"
             End Select
             StringResult = StringResult & "' width='16' height='16'></td><td valign='middle' align='left'><font color='#000000'>"
-            Select Case changes
+            Select Case reading
                 Case 0
                     StringResult = StringResult & "Offline"
                     ' The failure time is stamped only on a change to 0, and the restore time only
@@ -79,38 +79,38 @@ Imports System.Threading
             hs.SetDeviceStringByName("tenHsPower AC Line Status", StringResult, False)
         End If
 
-        changes = ps.BatteryFlagValue
-        If changes <> SavedBF Then
-            hs.SetDeviceValueByName("tenHsPower Battery Flag", changes)
-            SavedBF = changes
+        reading = ps.BatteryFlagValue
+        If reading <> SavedBF Then
+            hs.SetDeviceValueByName("tenHsPower Battery Flag", reading)
+            SavedBF = reading
             hs.SetDeviceStringByName("tenHsPower Battery Flag", ps.BatteryFlagString, False)
         End If
 
-        changes = ps.BatteryLifePercentValue
-        If changes <> SavedBLP Then
-            hs.SetDeviceValueByName("tenHsPower Battery Life Percent", changes)
-            SavedBLP = changes
+        reading = ps.BatteryLifePercentValue
+        If reading <> SavedBLP Then
+            hs.SetDeviceValueByName("tenHsPower Battery Life Percent", reading)
+            SavedBLP = reading
             hs.SetDeviceStringByName("tenHsPower Battery Life Percent", ps.BatteryLifePercentString, False)
         End If
 
-        changes = ps.BatteryLifetimeValue
-        If changes <> SavedBL Then
-            hs.SetDeviceValueByName("tenHsPower Battery Lifetime", changes)
+        reading = ps.BatteryLifetimeValue
+        If reading <> SavedBL Then
+            hs.SetDeviceValueByName("tenHsPower Battery Lifetime", reading)
             ' The Minutes devices get the value divided by 60. CInt rounds halves to even, so 5430
             ' gives 90.5 and stores 90.
-            hs.SetDeviceValueByName("tenHsPower Battery Lifetime Minutes", CInt(changes / 60))
-            SavedBL = changes
+            hs.SetDeviceValueByName("tenHsPower Battery Lifetime Minutes", CInt(reading / 60))
+            SavedBL = reading
             hs.SetDeviceStringByName("tenHsPower Battery Lifetime", ps.BatteryLifetimeString, False)
-            hs.SetDeviceStringByName("tenHsPower Battery Lifetime Minutes", Format(changes / 60, "0"), False)
+            hs.SetDeviceStringByName("tenHsPower Battery Lifetime Minutes", Format(reading / 60, "0"), False)
         End If
 
-        changes = ps.BatteryFullLifetimeValue
-        If changes <> SavedBFL Then
-            hs.SetDeviceValueByName("tenHsPower Battery Full Lifetime", changes)
-            hs.SetDeviceValueByName("tenHsPower Battery Full Lifetime Minutes", CInt(changes / 60))
-            SavedBFL = changes
+        reading = ps.BatteryFullLifetimeValue
+        If reading <> SavedBFL Then
+            hs.SetDeviceValueByName("tenHsPower Battery Full Lifetime", reading)
+            hs.SetDeviceValueByName("tenHsPower Battery Full Lifetime Minutes", CInt(reading / 60))
+            SavedBFL = reading
             hs.SetDeviceStringByName("tenHsPower Battery Full Lifetime", ps.BatteryFullLifetimeString, False)
-            hs.SetDeviceStringByName("tenHsPower Battery Full Lifetime Minutes", Format(changes / 60, "0"), False)
+            hs.SetDeviceStringByName("tenHsPower Battery Full Lifetime Minutes", Format(reading / 60, "0"), False)
         End If
 
     End Sub
